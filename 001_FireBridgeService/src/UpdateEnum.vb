@@ -1,0 +1,7 @@
+''' <summary>
+''' Put is 0, so an unset value means Put.
+''' </summary>
+Public Enum UpdateEnum
+   Put
+   Patch
+End Enum
