@@ -92,8 +92,8 @@ Public Class EventConsumer
     Private Const TaskSize As Integer = 10
 
     Sub New()
-        ' The thread is foreground by default, so this endless loop keeps the process alive.
-        workerThread = New Thread(AddressOf Process)
+        ' A background thread, so this endless loop does not keep the process alive once the host ends.
+        workerThread = New Thread(AddressOf Process) With {.IsBackground = True}
         workerThread.Start()
     End Sub
 

@@ -7,7 +7,7 @@ Imports Newtonsoft.Json
 Public Class FirebridgeAdmin
 
     Private ReadOnly ApiKey As String = "YOUR_FIREBASE_API_KEY"
-    Private ReadOnly DatabaseURL As String = "https://admin-db.example"
+    Private ReadOnly DatabaseURL As String = My.MySettings.Default.AdminDatabaseUrl
 
     Private ReadOnly LognEmail As String = "admin@mail.example"
     Private ReadOnly LoginPassword As String = "YOUR_ADMIN_PASSWORD"

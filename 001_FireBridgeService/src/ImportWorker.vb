@@ -22,9 +22,9 @@ Public Class ImportWorker
     Me.Client = client
     Me.Consumer = New EventConsumer
 
-    ' The thread starts in the constructor and loops forever. Threads are foreground by default,
-    ' so it keeps the process alive.
-    Me.ThreadWorker = New Threading.Thread(AddressOf ThreadWorkerProc)
+    ' The thread starts in the constructor and loops forever. It is a background thread, so it
+    ' does not keep the process alive once the host ends.
+    Me.ThreadWorker = New Threading.Thread(AddressOf ThreadWorkerProc) With {.IsBackground = True}
     Me.ThreadWorker.Start()
 
   End Sub
@@ -217,7 +217,7 @@ Public Class ImportWorker
 
   Public Async Function ProcessImport(ByVal processAll As Boolean) As Task
 
-    Dim importScripts As New List(Of FireBridge.Shared.ScriptPlatformDefinition)
+    Dim importScripts As New List(Of ScriptPlatformDefinition)
 
     ' When processAll is false, only targets whose test node has no data are re-imported.
     If processAll Then

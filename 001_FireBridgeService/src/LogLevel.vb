@@ -1,5 +1,6 @@
 ''' <summary>
-''' Flags combine bitwise, and All = 7 is Trace, Warning and Exception together.
+''' Flags combine bitwise, and All = 7 is Trace, Warning and Exception together, as are
+''' Info and Debug.
 ''' </summary>
 <Flags>
 Public Enum LogLevel
@@ -8,4 +9,6 @@ Public Enum LogLevel
    Warning = 2
    [Exception] = 4
    All = 7
+   Info = Trace Or Warning Or [Exception]
+   Debug = Trace Or Warning Or [Exception]
 End Enum

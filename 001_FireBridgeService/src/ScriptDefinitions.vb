@@ -12,11 +12,18 @@ Public Class ResultItem
 End Class
 
 ''' <summary>
-''' One SQL text per version. Version is parsed through ScriptVersion when choosing a version.
+''' One SQL text per version. Version is parsed through ScriptVersion when choosing a version, and
+''' scripts compare by it.
 ''' </summary>
 Public Class Script
+    Implements IComparable(Of Script)
+
     Public Property Sql As String
     Public Property Version As String
+
+    Public Function CompareTo(other As Script) As Integer Implements IComparable(Of Script).CompareTo
+        Return New ScriptVersion(Version).CompareTo(New ScriptVersion(other.Version))
+    End Function
 End Class
 
 Public Class ScriptWithParams

@@ -42,6 +42,8 @@ namespace ConfigApp
             // MainWindow binds Settings through a RelativeSource to the Window rather than through
             // DataContext.
             DataContext = this;
+            servicePassword.PasswordChanged += (s, e) => Settings.ServicePassword = servicePassword.Password;
+            databasePassword.PasswordChanged += (s, e) => Settings.DatabasePassword = databasePassword.Password;
         }
 
         /// <summary>

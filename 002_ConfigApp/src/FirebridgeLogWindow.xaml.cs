@@ -3,6 +3,7 @@ using System.Windows;
 using System.Windows.Controls;
 
 using FireBridge.Service;
+using FireBridge.Topshelf;
 
 using ConfigApp.Service;
 

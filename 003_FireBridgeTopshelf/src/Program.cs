@@ -18,7 +18,7 @@ namespace FireBridge.Topshelf
             ConfigWatcher.Changed += ConfigWatcher_Changed;
             InstanceName = name;
         }
-        private FireClientManager FirebaseManager = default;
+        public FireClientManager FirebaseManager { get; private set; }
         private ConfigManager ConfigManager = default;
         private System.IO.FileSystemWatcher ConfigWatcher;
 
@@ -45,13 +45,21 @@ namespace FireBridge.Topshelf
         {
             try
             {
-                // The stop task is discarded, so Stop returns true before shutdown has finished,
-                // and a fault inside the task never reaches this catch.
-                _ = FirebaseManager.StopAsync();
+                // StopAsync logs its own faults, so this catch only meets a manager that never started.
+                FirebaseManager.StopAsync();
             }
             catch { }
             return true;
         }
+
+        /// <summary>
+        /// Runs the instance in this process, as the ConfigApp's test window does.
+        /// </summary>
+        public void Start() => Run();
+
+        public void StopService() => Stop(null);
+
+        public void ExecuteCommand(string command) => FirebaseManager.ExecuteCommand(command);
 
         private void Run()
         {

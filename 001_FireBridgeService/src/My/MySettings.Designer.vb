@@ -15,5 +15,13 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),  _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://admin-db.example")>  _
+        Public ReadOnly Property AdminDatabaseUrl() As String
+            Get
+                Return CType(Me("AdminDatabaseUrl"),String)
+            End Get
+        End Property
     End Class
 End Namespace
