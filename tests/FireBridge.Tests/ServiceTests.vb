@@ -22,7 +22,7 @@ Public Class ServiceTests
         Dim firstInstall = Scalar("SELECT UpdatedAt FROM tbl_firebridgeupdatelog WHERE ScriptName = 'step_2'")
 
         Dim changedSql = "SELECT 2 AS changed"
-        F.Server.Send("PUT", "subscriptions/platforms/demo/Steps/step_2/Versions/default/Sql", JsonConvertString(changedSql))
+        F.Server.Send("PUT", "subscriptions/platforms/demo/Steps/step_2/Versions/default/Sql", Newtonsoft.Json.JsonConvert.ToString(changedSql))
         F.Server.Send("PUT", "subscriptions/info/scriptLastUpdate", """2""")
 
         WaitFor(Function() Scalar("SELECT ScriptHash FROM tbl_firebridgeupdatelog WHERE ScriptName = 'step_2'"), Function(v) v.Equals(Utils.GetMD5(changedSql)))
@@ -30,10 +30,6 @@ Public Class ServiceTests
         Assert.NotEqual(firstInstall, Scalar("SELECT UpdatedAt FROM tbl_firebridgeupdatelog WHERE ScriptName = 'step_2'"))
         Assert.Equal(4L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM tbl_firebridgeupdatelog")))
     End Sub
-
-    Private Shared Function JsonConvertString(value As String) As String
-        Return Newtonsoft.Json.JsonConvert.ToString(value)
-    End Function
 
     <Fact>
     Public Sub ExecuteCommandPostsGetInfoThatTheServiceAnswers()

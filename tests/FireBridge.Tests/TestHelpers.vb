@@ -10,9 +10,9 @@ Imports MySql.Data.MySqlClient
 Public Module TestHelpers
     Private Const Connection = "server=localhost;uid=firebridge;pwd=firebridge;database=firebridge_test"
 
-    Public Function DbConfig(Optional password As String = "firebridge") As DatabaseConfigInfo
+    Public Function DbConfig() As DatabaseConfigInfo
         Return New DatabaseConfigInfo With {.DatabaseType = "mysql", .Platform = "demo", .Server = "localhost",
-            .Database = "firebridge_test", .Username = "firebridge", .Password = password}
+            .Database = "firebridge_test", .Username = "firebridge", .Password = "firebridge"}
     End Function
 
     Public Sub Sql(text As String)
