@@ -43,7 +43,19 @@ namespace Firebase.Database.Streaming
         {
             var cancel = new CancellationTokenSource();
             Task.Run(() => Listen(observer, cancel.Token));
-            return cancel;
+            return new Subscription(cancel);
+        }
+
+        private sealed class Subscription : IDisposable
+        {
+            private readonly CancellationTokenSource cancel;
+
+            public Subscription(CancellationTokenSource cancel)
+            {
+                this.cancel = cancel;
+            }
+
+            public void Dispose() => cancel.Cancel();
         }
 
         private async Task Listen(IObserver<FirebaseEvent<T>> observer, CancellationToken token)
@@ -60,7 +72,7 @@ namespace Firebase.Database.Streaming
                         response.EnsureSuccessStatusCode();
                         var reader = new StreamReader(await response.Content.ReadAsStreamAsync());
                         string eventName = null, line;
-                        while ((line = await reader.ReadLineAsync()) != null)
+                        while ((line = await reader.ReadLineAsync()) != null && !token.IsCancellationRequested)
                         {
                             if (line.StartsWith("event:")) eventName = line.Substring(6).Trim();
                             else if (line.StartsWith("data:") && eventName == "put") Dispatch(observer, JObject.Parse(line.Substring(5)));

@@ -66,6 +66,18 @@ Public Class ServiceTests
     End Sub
 
     <Fact>
+    Public Sub AfterAReconnectARequestIsAnsweredOnce()
+        Dim commandNotes = Function() F.Server.GetJson(F.Node & "/notifications").Children(Of JProperty).
+            Count(Function(p) p.Value("Name").ToString() = "getSummary" AndAlso p.Value("Type").ToString() = "command")
+        F.Service.FirebaseManager.FireSyncClient.ReConnect()
+        Threading.Thread.Sleep(2000)
+        Dim before = commandNotes()
+        F.Request("{""CommandType"":1,""Command"":""getSummary""}")
+        Threading.Thread.Sleep(3000)
+        Assert.Equal(before + 1, commandNotes())
+    End Sub
+
+    <Fact>
     Public Sub ARequestWithATargetNodeWritesThatNode()
         F.Request("{""CommandType"":1,""Command"":""getItem"",""Params"":{""id"":1},""TargetNode"":""subscriptions/database/{client_id}/picked/{param_id}"",""IsPut"":true}")
         Assert.Equal("first item", F.Server.GetJson(F.Node & "/picked/1/1/name").ToString())
