@@ -118,7 +118,7 @@ Class CommandObserver
                     End If
                     Await mFireClient.Notifications.CompleteNotification(msg)
                     Await mFireClient.RequestNode.Child(value.Key).DeleteAsync()
-                End Function)
+                End Function).Unwrap()
         Catch ex As Exception
             cmd.ErrorMessage = ex.Message
             Log.Exception(ex, "")

@@ -43,8 +43,8 @@ Public Class ConfigManager
             Dim paths As String() = Directory.GetFiles(configPath, "*.xml")
             Dim validNameRegex As New Regex("^[a-zA-Z0-9]+$")
             For Each filePath In paths
-                Dim XAsStr As String = File.ReadAllText(filePath)
                 Try
+                    Dim XAsStr As String = File.ReadAllText(filePath)
                     Dim cfg As ConfigInfo = GetConfig(XAsStr)
                     ' The Name shown comes from the file name and replaces the Name attribute
                     ' stored inside the file.
@@ -102,9 +102,8 @@ Public Class ConfigManager
         ' due to id expectation change. update the stored xml if the serviceid is still empty
         If String.IsNullOrWhiteSpace(cs.ServiceID) Then
             cs.ServiceID = ConfigManager.GenerateServiceID()
-            ' This saves under the Name attribute read from the file, not under the name that was
-            ' requested.
-            Me.SaveConfig(cs, cs.Name)
+            ' This saves under the name that was requested, as the Name attribute may differ.
+            Me.SaveConfig(cs, name)
         End If
 
         Return cs
@@ -214,13 +213,13 @@ Public Class ConfigManager
 
     Public Async Function GetPlatformDriver(config As ConfigInfo) As Task(Of String)
         Dim tokenResult As String = ""
+        ' Each lookup signs in afresh, so the Key is that of this config's account.
+        Auth = Nothing
         Try
             Dim authProvider As New FirebaseAuthProvider(New Firebase.Auth.FirebaseConfig(config.Firebase.ApiKey))
             Dim client As New Firebase.Database.FirebaseClient(config.Firebase.Url, New FirebaseOptions() With {.AuthTokenAsyncFactory = Async Function() As Task(Of String)
                                                                                                                                                 ' The sign-in is kept in the Auth field and reused
-                                                                                                                                                ' across calls on this instance until it expires, so
-                                                                                                                                                ' Key and tokenResult are only set when a new
-                                                                                                                                                ' sign-in happens.
+                                                                                                                                                ' within this call until it expires.
                                                                                                                                                 If Auth Is Nothing OrElse Auth.IsExpired() Then
                                                                                                                                                     Auth = Await authProvider.SignInWithEmailAndPasswordAsync(config.Firebase.Email, config.Firebase.Password)
                                                                                                                                                     config.Database.Key = Auth.User.LocalId

@@ -101,9 +101,9 @@ public class DataLoader
                 Dim key As String = Convert.ToString(row("id"))
 
 
-                ' Deletions were added first, so an id that was both deleted and modified keeps
-                ' its Nothing.
-                If Not data.ContainsKey(key) Then
+                ' Deletions were added first; an id whose last change in order is a delete keeps
+                ' its Nothing, and one inserted again after its delete gets its row.
+                If changes.Last(Function(c) c.RowID = id).Operation <> OperationType.Delete Then
 
                     If row IsNot Nothing Then
                         data(key) = row

@@ -14,10 +14,10 @@ Public Class Database
     Public Sub New(pClient As FireClient, pConfig As DatabaseConfigInfo)
         m_Client = pClient
         m_Config = pConfig
+        ' The connection comes first, since GetVersion queries through it.
+        cc = DatabaseFactory.GetDatabase(m_Config)
         m_DbVersionTime = Date.Now
         m_DbVersion = GetVersion()
-
-        cc = DatabaseFactory.GetDatabase(m_Config)
     End Sub
 
     ''' <summary>
@@ -274,6 +274,8 @@ Public Class Database
             jsonMap = jsonArray(0)
 
             resultOptions = GetResultOptions(jsonArray)
+            ' Once the options table is removed, the data is the first table that remains.
+            If jsonArray.Count > 0 Then jsonMap = jsonArray(0)
 
             jsonFields = resultOptions.JsonFields
 

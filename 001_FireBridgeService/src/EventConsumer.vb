@@ -56,11 +56,19 @@ Public MustInherit Class AbstractTask
 
         currentNotification = Await Client.Notifications.CreateNotification(Script.ScriptName, NotificationName)
 
-        Dim data = Await GetData()
+        Dim data As Object = Nothing
+        Dim fbc As ChildQuery = Nothing
+        Try
+            data = Await GetData()
 
-        currentNotification.UpdateExecutionTime()
+            currentNotification.UpdateExecutionTime()
 
-        Dim fbc = Await Client.GetNodeByPath(Script)
+            fbc = Await Client.GetNodeByPath(Script)
+        Catch
+            ' A task that fails before its write still completes its notification.
+            Client.Notifications.CompleteNotification(currentNotification).Wait()
+            Throw
+        End Try
 
         Dim updateTask As Task = Nothing
 
@@ -75,8 +83,10 @@ Public MustInherit Class AbstractTask
 
         ' If UpdateMode is neither Put nor Patch, nothing is written and the notification is never
         ' completed.
+        ' A failed write faults Execute after the notification is completed, so the consumer logs it.
         If updateTask IsNot Nothing Then
-            Await updateTask.ContinueWith(ntFunc)
+            Await updateTask.ContinueWith(ntFunc).Unwrap()
+            Await updateTask
         End If
 
     End Function

@@ -342,14 +342,14 @@ Friend NotInheritable Class Transaction
     Sub Dispose() Implements IDisposable.Dispose
         If Not IsDisposed Then
             Try
-                ' Any exception from Commit is discarded. The transaction and connection are
+                ' An exception from Commit reaches the caller. The transaction and connection are
                 ' disposed either way, and repeat calls do nothing.
                 If Not IsRollbacked Then ps.Commit()
-            Catch
+            Finally
+                If ps IsNot Nothing Then ps.Dispose()
+                If Connection IsNot Nothing Then Connection.Dispose()
+                IsDisposed = True
             End Try
-            If ps IsNot Nothing Then ps.Dispose()
-            If Connection IsNot Nothing Then Connection.Dispose()
-            IsDisposed = True
         End If
     End Sub
 

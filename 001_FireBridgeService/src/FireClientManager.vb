@@ -58,7 +58,7 @@ Public Class FireClientManager
 
             ' The token factory signs in again only when there is no link yet or it has
             ' expired; otherwise it returns the cached token. A sign-in also sets
-            ' Config.Database.Key, so that key is filled only after the first token request.
+            ' Config.Database.Key; the first one runs below, before any node is resolved by it.
             Client = New FirebaseClient(Config.Firebase.Url, New FirebaseOptions() With {.AuthTokenAsyncFactory = Async Function()
                                                                                                                       If Me.Auth Is Nothing OrElse Auth.IsExpired() Then
                                                                                                                           Auth = Await authProvider.SignInWithEmailAndPasswordAsync(Config.Firebase.Email, Config.Firebase.Password)
@@ -67,6 +67,9 @@ Public Class FireClientManager
                                                                                                                       End If
                                                                                                                       Return Auth.FirebaseToken
                                                                                                                   End Function})
+            Auth = Task.Run(Function() authProvider.SignInWithEmailAndPasswordAsync(Config.Firebase.Email, Config.Firebase.Password)).Result
+            Config.Database.Key = Auth.User.LocalId
+            Me.FirebaseUserID = Auth.User.LocalId
 
             Log.Trace("Connected")
         Catch ex As Exception

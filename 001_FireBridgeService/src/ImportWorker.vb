@@ -38,9 +38,10 @@ Public Class ImportWorker
   Private Sub RunTaskAndWait(ByVal task As Task)
 
     ' Waiting on the continuation rather than the task means a faulted import never throws here.
-    ' The loop carries on and Imported still becomes true.
+    ' The fault is logged, the loop carries on and Imported still becomes true.
     Dim handleWarnings = task.ContinueWith(Sub(t)
                                              If t.IsFaulted Then
+                                               Log.Exception(t.Exception, "")
                                                'this is a work around to handle Dapper warnings on multiple results
                                                ' "ExecuteReader with CommandBehavior.SingleResult requires the command to have an output type
                                              End If

@@ -12,6 +12,8 @@ Public Class ScriptVersion
     End Sub
 
     Public Function CompareTo(other As ScriptVersion) As Integer Implements IComparable(Of ScriptVersion).CompareTo
+        ' No version yet (Nothing, while Database reads its own) counts as "0" too.
+        If other Is Nothing Then other = New ScriptVersion(Nothing)
         For i = 0 To Math.Max(Parts.Length, other.Parts.Length) - 1
             Dim c = If(i < Parts.Length, Parts(i), 0).CompareTo(If(i < other.Parts.Length, other.Parts(i), 0))
             If c <> 0 Then Return c

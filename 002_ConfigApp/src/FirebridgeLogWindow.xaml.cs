@@ -15,6 +15,7 @@ namespace ConfigApp
     public partial class FirebridgeLogWindow : Window, ILogTarget
     {
         ServiceWrapper service;
+        MultiLogger logger;
 
         public FirebridgeLogWindow(string serviceName)
         {
@@ -59,6 +60,8 @@ namespace ConfigApp
         private void Window_Closed(object sender, EventArgs e)
         {
             service.StopService();
+            // The window and the stopped service's target are let go, unless a later window took the log.
+            if (Logger.LogTarget == logger) Logger.LogTarget = null;
         }
 
         private void Window_Loaded(object sender, RoutedEventArgs e)
@@ -69,7 +72,7 @@ namespace ConfigApp
 
             // This replaces the static Logger.LogTarget. Whichever test window loaded last
             // receives the log output.
-            MultiLogger logger = new MultiLogger();
+            logger = new MultiLogger();
             logger.AddTarget(this, LogLevel.Info);
             logger.AddTarget(new FirebaseLogTarget(service.FirebaseManager), LogLevel.Debug);
 

@@ -66,8 +66,9 @@ namespace FireBridge.Topshelf
             ConfigInfo info = ConfigManager.GetInstanceConfig(InstanceName);
             FirebaseManager = FireClientManager.GetInstance(info);
 
-            FirebaseManager.StartAsync();
+            // The logger comes first, so a failure while starting is logged.
             FirebaseManager.SetupLogger();
+            FirebaseManager.StartAsync();
         }
 
         private void ConfigWatcher_Changed(object sender, System.IO.FileSystemEventArgs e)

@@ -33,8 +33,15 @@ Public Class ConfigAppTests
 
     <Fact>
     Public Sub GetPlatformDriverReadsThePlatformsDriverAndFillsTheKey()
+        Dim manager As New ConfigManager(AppContext.BaseDirectory)
         Dim config = NewConfig("secret")
-        Assert.Equal("mysql", New ConfigManager(AppContext.BaseDirectory).GetPlatformDriver(config).Result)
+        Assert.Equal("mysql", manager.GetPlatformDriver(config).Result)
         Assert.False(String.IsNullOrEmpty(config.Database.Key))
+
+        Dim other = NewConfig("secret")
+        other.Firebase.Email = "other@example.com"
+        Assert.Equal("mysql", manager.GetPlatformDriver(other).Result)
+        Assert.False(String.IsNullOrEmpty(other.Database.Key))
+        Assert.NotEqual(config.Database.Key, other.Database.Key)
     End Sub
 End Class

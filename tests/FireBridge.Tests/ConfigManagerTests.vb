@@ -35,5 +35,9 @@ Public Class ConfigManagerTests
 
         Assert.False(String.IsNullOrEmpty(first.ServiceID))
         Assert.Equal(first.ServiceID, manager.GetInstanceConfig("Shop2").ServiceID)
+
+        IO.File.WriteAllText(IO.Path.Combine(manager.ConfigurationPath, "Shop3.xml"), manager.GetConfig(New ConfigInfo With {.Name = "Other"}))
+        Assert.Equal(manager.GetInstanceConfig("Shop3").ServiceID, manager.GetInstanceConfig("Shop3").ServiceID)
+        Assert.False(IO.File.Exists(IO.Path.Combine(manager.ConfigurationPath, "Other.xml")))
     End Sub
 End Class

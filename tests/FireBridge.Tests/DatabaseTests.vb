@@ -49,6 +49,9 @@ Public Class DatabaseTests
         Assert.Equal({"head", "lines"}, json.Properties().Select(Function(p) p.Name).ToArray())
         Assert.Equal("one", json("head")("1")("name").ToString())
         Assert.Equal("x", json("lines")("2")("doc")("7")("v").ToString())
+
+        Dim convertOnly = JObject.FromObject(Db.Query(Def("SELECT 'doc' AS JsonConvert" & vbLf & "/**[EXECUTE-THIS]*/" & vbLf & "SELECT id, doc FROM q_items WHERE id = 2"), Nothing))
+        Assert.Equal("x", convertOnly("2")("doc")("7")("v").ToString())
     End Sub
 
     <Fact>

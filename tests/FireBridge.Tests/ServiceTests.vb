@@ -23,12 +23,14 @@ Public Class ServiceTests
 
         Dim changedSql = "SELECT 2 AS changed"
         F.Server.Send("PUT", "subscriptions/platforms/demo/Steps/step_2/Versions/default/Sql", Newtonsoft.Json.JsonConvert.ToString(changedSql))
+        F.Server.Send("PUT", "subscriptions/platforms/demo/Scripts/getVersion/Versions/default/Sql", """SELECT '2.5' AS db_version""")
         F.Server.Send("PUT", "subscriptions/info/scriptLastUpdate", """2""")
 
         WaitFor(Function() Scalar("SELECT ScriptHash FROM tbl_firebridgeupdatelog WHERE ScriptName = 'step_2'"), Function(v) v.Equals(Utils.GetMD5(changedSql)))
         Assert.Equal(Utils.GetMD5(changedSql), Scalar("SELECT ScriptHash FROM tbl_firebridgeupdatelog WHERE ScriptName = 'step_2'"))
         Assert.NotEqual(firstInstall, Scalar("SELECT UpdatedAt FROM tbl_firebridgeupdatelog WHERE ScriptName = 'step_2'"))
         Assert.Equal(4L, Convert.ToInt64(Scalar("SELECT COUNT(*) FROM tbl_firebridgeupdatelog")))
+        Assert.Equal(0, New Database(F.Service.FirebaseManager.FireSyncClient, DbConfig()).DatabaseVersion.CompareTo(New ScriptVersion("2.5")))
     End Sub
 
     <Fact>
@@ -139,5 +141,56 @@ Public Class ServiceTests
         Assert.Equal("first item", data("1")("name"))
         Assert.Null(data("9001"))
         Assert.Null(data("9002"))
+
+        Dim again = F.Service.FirebaseManager.FireSyncClient.Loader.Load(script, New List(Of TableChange) From {
+            New TableChange With {.TableName = "items", .RowID = 1, .Operation = OperationType.Delete},
+            New TableChange With {.TableName = "items", .RowID = 1, .Operation = OperationType.Insert}})
+        Assert.Equal("first item", again("1")("name"))
+    End Sub
+
+    <Fact>
+    Public Sub ATaskWhoseQueryFailsFaultsAndStillCompletesItsNotification()
+        Dim script = Def("SELECT id FROM no_such_table")
+        script.ScriptName = "failingSync"
+        script.Options = New ScriptOptions With {.Table = "items", .Target = "subscriptions/database/{client_id}/data/failing"}
+        Dim task As New ChangeSyncTask(F.Service.FirebaseManager.FireSyncClient, script, New List(Of TableChange))
+
+        Assert.ThrowsAny(Of Exception)(Sub() task.Execute().Wait())
+
+        Dim note = F.Server.GetJson(F.Node & "/notifications").Children(Of JProperty).Single(Function(p) p.Value("Name").ToString() = "failingSync").Value
+        Assert.True(note.Value(Of Long)("CompletedAt") > 0)
+    End Sub
+
+    <Fact>
+    Public Sub AConfigWithoutAKeySignsInAtStartAndAnswersOnItsNode()
+        Dim config As New ConfigInfo With {.ServiceID = ConfigManager.GenerateServiceID(), .Database = DbConfig(),
+            .Firebase = New FirebaseConfigInfo With {.Url = F.Server.Url, .ApiKey = "test", .Email = "nokey@example.com", .Password = "secret"}}
+        Dim manager = FireClientManager.GetInstance(config)
+        manager.StartAsync()
+        Try
+            Dim node = "subscriptions/database/" & WaitFor(Function() config.Database.Key, Function(k) Not String.IsNullOrEmpty(k))
+            Dim key = F.Server.Send("POST", node & "/requests", "{""CommandType"":1,""Command"":""@GetInfo""}")("name").ToString()
+            Assert.True(WaitFor(Function() F.Server.GetJson(node & "/responses/" & key), Function(v) v.HasValues, 20).HasValues)
+        Finally
+            manager.StopAsync()
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub AFailedSignInAtStartIsLoggedToTheInstancesLog()
+        Dim config As New ConfigInfo With {.Database = DbConfig(),
+            .Firebase = New FirebaseConfigInfo With {.Url = F.Server.Url, .ApiKey = "test", .Email = "nopass@example.com", .Password = ""}}
+        Call New ConfigManager(AppContext.BaseDirectory).SaveConfig(config, "nopass")
+        Dim logFile = IO.Path.Combine(AppContext.BaseDirectory, "Logs", "nopass.log")
+        IO.File.Delete(logFile)
+        Dim target = Logger.LogTarget
+        Dim service As New Global.FireBridge.Topshelf.ServiceWrapper("nopass")
+        Try
+            service.Start()
+            Assert.Contains("Failed to connect", IO.File.ReadAllText(logFile))
+        Finally
+            service.StopService()
+            Logger.LogTarget = target
+        End Try
     End Sub
 End Class
