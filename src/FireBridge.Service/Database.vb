@@ -9,13 +9,13 @@ Public Class Database
 	Private ReadOnly m_Client As FireClient
 
 	Private ReadOnly m_Config As DatabaseConfigInfo
-    Private ReadOnly cc As IDatabaseInterface
+    Private ReadOnly m_Driver As IDatabaseInterface
 
     Public Sub New(pClient As FireClient, pConfig As DatabaseConfigInfo)
         m_Client = pClient
         m_Config = pConfig
         ' The connection comes first, since GetVersion queries through it.
-        cc = DatabaseFactory.GetDatabase(m_Config)
+        m_Driver = DatabaseFactory.GetDatabase(m_Config)
         m_DbVersionTime = Date.Now
         m_DbVersion = GetVersion()
     End Sub
@@ -25,7 +25,7 @@ Public Class Database
     ''' </summary>
     Public Function GetTableChangesLastID() As Integer?
         Try
-            Return cc.GetTableChangesLastID()
+            Return m_Driver.GetTableChangesLastID()
         Catch ex As Exception
             Return Nothing
         End Try
@@ -36,7 +36,7 @@ Public Class Database
     ''' </summary>
     Public Function GetTableChangesByID(id As Long) As List(Of TableChange)
         Try
-            Return cc.GetTableChangesByID(id)
+            Return m_Driver.GetTableChangesByID(id)
         Catch ex As Exception
             Return New List(Of TableChange)
         End Try
@@ -44,7 +44,7 @@ Public Class Database
 
     Public Function GetTableChanges(pLastSyncDate As Date) As List(Of TableChange)
         Try
-            Return cc.GetTableChanges(pLastSyncDate)
+            Return m_Driver.GetTableChanges(pLastSyncDate)
         Catch ex As Exception
             Return New List(Of TableChange)
         End Try
@@ -68,7 +68,7 @@ Public Class Database
     ''' </summary>
     Public Sub DeleteTableChages(pTableName As String)
         Try
-            cc.DeleteTableChages(pTableName)
+            m_Driver.DeleteTableChages(pTableName)
         Catch ex As Exception
 
         End Try
@@ -76,7 +76,7 @@ Public Class Database
 
     Public Sub DeleteTableChages()
         Try
-            cc.DeleteTableChages()
+            m_Driver.DeleteTableChages()
         Catch ex As Exception
 
         End Try
@@ -141,14 +141,14 @@ Public Class Database
 		Dim results As New List(Of Dictionary(Of String, Object))
 		Dim scriptWithParams As ScriptWithParams = FindScriptOrFail(pScriptDef)
 		Dim cp As New CommandParameters(scriptWithParams, pQueryParams)
-		Using transaction As Transaction = cc.GetTransaction()
+		Using transaction As Transaction = m_Driver.GetTransaction()
 
 			Using command As IDbCommand = transaction.CreateCommand()
 
 				Try
 					SetCommandParams(command, cp)
 
-					Dim adapter As IDbDataAdapter = cc.GetAdapter(command)
+					Dim adapter As IDbDataAdapter = m_Driver.GetAdapter(command)
 
 					adapter.Fill(dataSet)
 					' Only the first result set is returned. Passing no options means only JSON
@@ -435,7 +435,7 @@ Public Class Database
 
 		Dim dsResults As New DataSet()
 
-		Using trans As Transaction = cc.GetTransaction()
+		Using trans As Transaction = m_Driver.GetTransaction()
 
 			Using command As IDbCommand = trans.CreateCommand()
 
@@ -445,7 +445,7 @@ Public Class Database
                     If sqlItems.Count = 1 Then
                         SetCommandParams(command, cp)
 
-                        Dim adapt As IDbDataAdapter = cc.GetAdapter(command)
+                        Dim adapt As IDbDataAdapter = m_Driver.GetAdapter(command)
 
                         adapt.Fill(dsResults)
 
@@ -474,7 +474,7 @@ Public Class Database
                             SetCommandParams(command, cp)
                             command.CommandText = sSQL
 
-                            Dim adapt As IDbDataAdapter = cc.GetAdapter(command)
+                            Dim adapt As IDbDataAdapter = m_Driver.GetAdapter(command)
 
                             adapt.Fill(tDS)
 
@@ -533,7 +533,7 @@ Public Class Database
 
 		If script IsNot Nothing Then
 			Dim md5 As String = Utils.GetMD5(script.Sql)
-			Dim scriptUpdateLog As List(Of ScriptUpdateLog) = cc.GetScriptUpdateLog()
+			Dim scriptUpdateLog As List(Of ScriptUpdateLog) = m_Driver.GetScriptUpdateLog()
 			' Script names are matched case-insensitively. Any change to the SQL text, including
 			' whitespace, changes the MD5 hash and reruns the script.
 			Dim log As ScriptUpdateLog = scriptUpdateLog.Where(Function(s) String.Compare(s.ScriptName, name, True) = 0).FirstOrDefault()
@@ -543,11 +543,11 @@ Public Class Database
 				' leaves the old hash and is retried in full next time. The script must therefore
 				' tolerate running again.
 				ExecuteSQL(script.Sql)
-				cc.InsertUpdateLog(name, md5)
+				m_Driver.InsertUpdateLog(name, md5)
 			Else
 				If log.ScriptHash <> md5 Then
 					ExecuteSQL(script.Sql)
-					cc.UpdateScriptHash(log.ID, md5)
+					m_Driver.UpdateScriptHash(log.ID, md5)
 				End If
 
 			End If
@@ -562,7 +562,7 @@ Public Class Database
         ' failing one stay applied.
         For Each itx As String In sqlItems
             If Not String.IsNullOrWhiteSpace(itx) Then
-                Using conn As IDbConnection = cc.GetConnection()
+                Using conn As IDbConnection = m_Driver.GetConnection()
                     Using command As IDbCommand = conn.CreateCommand()
                         command.CommandText = itx
 

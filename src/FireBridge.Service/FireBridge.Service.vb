@@ -64,7 +64,7 @@ Friend Class MySqlDatabase
         Dim conn As IDbConnection = GetConnection()
         Return New Transaction With {
             .Connection = conn,
-            .ps = conn.BeginTransaction()
+            .DbTransaction = conn.BeginTransaction()
         }
     End Function
 
@@ -195,7 +195,7 @@ Friend Class MicrosoftSqlServerDatabase
         Dim conn As IDbConnection = GetConnection()
         Return New Transaction With {
             .Connection = conn,
-            .ps = conn.BeginTransaction()
+            .DbTransaction = conn.BeginTransaction()
         }
     End Function
 
@@ -328,7 +328,7 @@ End Class
 Friend NotInheritable Class Transaction
     Implements IDisposable
 
-    Property ps As IDbTransaction
+    Property DbTransaction As IDbTransaction
     Property Connection As IDbConnection
 
     Dim IsRollbacked As Boolean = False
@@ -336,7 +336,7 @@ Friend NotInheritable Class Transaction
 
     Sub Rollback()
         IsRollbacked = True
-        ps.Rollback()
+        DbTransaction.Rollback()
     End Sub
 
     Sub Dispose() Implements IDisposable.Dispose
@@ -344,9 +344,9 @@ Friend NotInheritable Class Transaction
             Try
                 ' An exception from Commit reaches the caller. The transaction and connection are
                 ' disposed either way, and repeat calls do nothing.
-                If Not IsRollbacked Then ps.Commit()
+                If Not IsRollbacked Then DbTransaction.Commit()
             Finally
-                If ps IsNot Nothing Then ps.Dispose()
+                If DbTransaction IsNot Nothing Then DbTransaction.Dispose()
                 If Connection IsNot Nothing Then Connection.Dispose()
                 IsDisposed = True
             End Try
@@ -360,7 +360,7 @@ Friend NotInheritable Class Transaction
         cmd.CommandTimeout = 120
         ' Commands on a connection with an open transaction must carry that transaction.
         ' SqlClient throws on execution if they do not.
-        cmd.Transaction = ps
+        cmd.Transaction = DbTransaction
         Return cmd
     End Function
 
