@@ -21,7 +21,7 @@ namespace ConfigApp
                                         typeof(Settings),
                                         typeof(Configuration),
                                         new PropertyMetadata());
-        ServiceManager serviceStatus = new ServiceManager();
+        ServiceManager serviceManager = new ServiceManager();
 
         /// <summary>
         /// Configuration entity
@@ -55,7 +55,7 @@ namespace ConfigApp
         {
             // This is only reachable while Settings is non-null, since MainWindow hides this
             // control when no service is selected.
-            var connected = await serviceStatus.TestFirebaseConnection(Settings.Config); 
+            var connected = await serviceManager.TestFirebaseConnection(Settings.Config); 
             if (connected)
             {
                 MessageBox.Show("Connected succesfully", "Config", MessageBoxButton.OK, MessageBoxImage.Information);
@@ -75,7 +75,7 @@ namespace ConfigApp
         private void btnTestDatabaseConnection(object sender, RoutedEventArgs e)
         {
             // The database test is synchronous, so the UI is blocked until it returns.
-            var connected = serviceStatus.TestDatabaseConnection(Settings.Config); 
+            var connected = serviceManager.TestDatabaseConnection(Settings.Config); 
             if (connected)
             {
                 MessageBox.Show("Connected succesfully", "Config", MessageBoxButton.OK, MessageBoxImage.Information);
@@ -98,7 +98,7 @@ namespace ConfigApp
             // DatabaseType. If detection throws, nothing is saved and the error is shown.
             try
             {
-                var driver = await serviceStatus.GetPlatformDriver(Settings.Config);
+                var driver = await serviceManager.GetPlatformDriver(Settings.Config);
                 Settings.DatabasePlatformDriver = driver;
 
                 // The file is written under the application folder and keyed by Config.Name.

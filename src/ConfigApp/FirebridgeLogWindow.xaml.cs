@@ -41,7 +41,7 @@ namespace ConfigApp
                txtLog.AppendText($"[{log.Level}] => {log.ClassName} {log.Message} \n");
                if (log.Request != null)
                {
-                   var json = Utils.ToJson(log.Request); ;
+                   var json = Utils.ToJson(log.Request);
                    txtLog.AppendText($"Request:");
                    txtLog.AppendText(json);
                    txtLog.AppendText("\n");
