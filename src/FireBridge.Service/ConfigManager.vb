@@ -230,7 +230,7 @@ Public Class ConfigManager
             ' The path segment is lower case, so the platform names under subscriptions/platforms
             ' must be lower case too.
             Dim platform As String = config.Database.Platform.ToLower
-            Dim driver As String = Await client.Child("subscriptions").Child("platforms").Child(platform).Child("driver").OnceSingleAsync(Of String)()
+            Dim driver As String = Await client.Child(RootNodeName).Child("platforms").Child(platform).Child("driver").OnceSingleAsync(Of String)()
             Return driver
         Catch ex As Exception
             ' Any failure returns an empty string rather than throwing.

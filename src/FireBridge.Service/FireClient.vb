@@ -97,7 +97,7 @@ Public Class FireClient
 
     Public ReadOnly Property RootNode As ChildQuery
         Get
-            Return Client.Child("subscriptions")
+            Return Client.Child(RootNodeName)
         End Get
     End Property
 

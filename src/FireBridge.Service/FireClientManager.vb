@@ -45,7 +45,7 @@ Public Class FireClientManager
 
     Public ReadOnly Property RootNode As ChildQuery
         Get
-            Return Client.Child("subscriptions")
+            Return Client.Child(RootNodeName)
         End Get
     End Property
 
