@@ -53,8 +53,8 @@ Class CommandObserver
                         Case Else
                             msg = Await mFireClient.Notifications.CreateNotification(value.Object.Command, "command")
                             Dim cmdMethod As String = Nothing
-                            Dim script2 = mFireClient.FindScript(value.Object.Command)
-                            dict = mFireClient.DbClient.Query(script2, value.Object.Params)
+                            Dim script = mFireClient.FindScript(value.Object.Command)
+                            dict = mFireClient.DbClient.Query(script, value.Object.Params)
                             cmdMethod = value.Object.GetMethod()
                             If value.Object.TargetNode IsNot Nothing Then
                                 Dim node As ChildQuery = mFireClient.GetNodeByPath(value.Object)

@@ -104,13 +104,7 @@ public class DataLoader
                 ' Deletions were added first; an id whose last change in order is a delete keeps
                 ' its Nothing, and one inserted again after its delete gets its row.
                 If changes.Last(Function(c) c.RowID = id).Operation <> OperationType.Delete Then
-
-                    If row IsNot Nothing Then
-                        data(key) = row
-                    Else
-                        data(key) = Nothing
-                    End If
-
+                    data(key) = row
                 End If
 
             Else

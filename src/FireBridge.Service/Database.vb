@@ -657,7 +657,7 @@ Public Class Parameter
 		Dim parts As String = If(tParts.Length > 1, tParts(1), "0")
 		Integer.TryParse(parts, m_Size)
 
-		m_IsOptional = If(TypeName.EndsWith("?"), True, False)
+		m_IsOptional = TypeName.EndsWith("?")
 		m_TypeName = m_TypeName.Replace("?", "")
 
         ' Unknown type names map to DbType.Object.

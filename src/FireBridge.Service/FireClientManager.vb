@@ -32,8 +32,7 @@ Public Class FireClientManager
     ''' constructor reads its ServiceID.
     ''' </summary>
     Public Shared Function GetInstance(Optional pConfig As ConfigInfo = Nothing) As FireClientManager
-        Dim lInstance = New FireClientManager(pConfig)
-        Return lInstance
+        Return New FireClientManager(pConfig)
     End Function
 
 
@@ -173,8 +172,7 @@ Public Class FireClientManager
             ' Upgrade steps run only after the scripts loaded without error.
             FireSyncClient.ExecuteUpgradeSteps()
         Catch ex As Exception
-            Dim ex2 As Exception = ex
-            Log.Exception(ex2, "LoadScriptsAsync")
+            Log.Exception(ex, "LoadScriptsAsync")
         End Try
     End Function
 

@@ -33,10 +33,10 @@ Public Class FirebridgeAdmin
             .AuthTokenAsyncFactory = Async Function()
                 ' Called before each request. It signs in again only when there is no session yet
                 ' or its token has expired; otherwise the cached Auth link is reused.
-                If (DirectCast(Auth, FirebaseAuth) Is Nothing OrElse DirectCast(Auth, FirebaseAuth).IsExpired()) Then
+                If (Auth Is Nothing OrElse Auth.IsExpired()) Then
                     Auth = Await provider.SignInWithEmailAndPasswordAsync(LognEmail, LoginPassword)
                 End If
-                Return DirectCast(Auth, FirebaseAuth).FirebaseToken
+                Return Auth.FirebaseToken
             End Function
         })
     End Sub

@@ -94,8 +94,6 @@ Public Class ImportWorker
   Private Function GetImportScripts() As Task(Of List(Of ScriptPlatformDefinition))
 
     'this is synchronous currently, but will be async when we start checking indexes on the FB side
-    Dim results As New List(Of ScriptPlatformDefinition)
-
     Dim result As List(Of ScriptPlatformDefinition) = (From s In Me.Client.Manager.ScriptManager.AllScripts
                                                        Where s.IsImport AndAlso s.Options.HasTestTarget).ToList
 
@@ -218,7 +216,7 @@ Public Class ImportWorker
 
   Public Async Function ProcessImport(ByVal processAll As Boolean) As Task
 
-    Dim importScripts As New List(Of ScriptPlatformDefinition)
+    Dim importScripts As List(Of ScriptPlatformDefinition)
 
     ' When processAll is false, only targets whose test node has no data are re-imported.
     If processAll Then

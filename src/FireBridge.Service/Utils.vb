@@ -153,9 +153,7 @@ Public Module Utils
    End Function
 
    Public Function GetAssemblyVersion() As String
-      Dim _assembly As Assembly
-      _assembly = Assembly.GetExecutingAssembly()
-      Return _assembly.GetName.Version.ToString()
+      Return Assembly.GetExecutingAssembly().GetName.Version.ToString()
    End Function
 
 End Module
